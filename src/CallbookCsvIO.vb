@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net.Http
 Imports System.Text
 
-Module CallbookCsvIO
+Partial Module CallbookCsvIO
 
     Private Const URL_UPDATE_CALLBOOK As String = "https://callbook.example/db/callbook.csv"
 

@@ -2,39 +2,7 @@ Imports System.Net.Http
 Imports System.Threading.Tasks
 Imports System.Web.Script.Serialization
 
-Module CallsignLookup
-
-    ''' <summary>
-    ''' One client is shared by every lookup in this module rather than created per call.
-    ''' </summary>
-    Friend ReadOnly httpClient As New HttpClient()
-
-    Friend Class CallsignResult
-        Public Property Callsign As String = ""
-        Public Property Ditemukan As Boolean = False
-        Public Property Nama As String = ""
-        Public Property Provinsi As String = ""
-        Public Property Kota As String = ""
-        Public Property Alamat As String = ""
-        Public Property Tingkat As String = ""
-        Public Property Status As String = ""
-        Public Property MasaBerlaku As String = ""
-        Public Property Organisasi As String = ""
-        Public Property PesanError As String = ""
-    End Class
-
-    ''' <summary>
-    ''' Returns "" for a missing key, and Convert.ToString turns a null value into "" too, so
-    ''' callers never get Nothing.
-    ''' </summary>
-    Function AmbilString(dict As Dictionary(Of String, Object), key As String) As String
-        If dict.ContainsKey(key) Then
-            Return Convert.ToString(dict(key))
-        End If
-        Return ""
-    End Function
-
-    Friend URL_API As String = "https://callbook.example/api_callsign.php?callsign={0}"
+Partial Module CallsignLookup
 
     Async Function CekCallsignAsync(callsign As String) As Task(Of CallsignResult)
         Dim hasil As New CallsignResult

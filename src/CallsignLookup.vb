@@ -21,7 +21,7 @@ End Class
 ''' <summary>
 ''' Modul untuk pencarian data callsign melalui API SKO (Sistem Komunikasi Orari).
 ''' </summary>
-Module CallsignLookup
+Partial Module CallsignLookup
 
     Private Const URL_API As String = "https://lookup.example/aa/proxy.php?callsign={0}"
 

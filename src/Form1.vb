@@ -2,7 +2,7 @@ Imports System.Drawing.Drawing2D
 Imports System.IO
 Imports System.Text
 
-Public Class Form1
+Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     'Menyimpan identitas kegiatan yang sedang aktif (dipilih dari Form3).
@@ -1092,13 +1092,13 @@ Public Class Form1
         End If
 
         SetStatus("Mencari " & callsignBersih.ToUpper() & " di HamQTH...")
-        Dim q = Await CallbookService.CariCallSign(callsignBersih)
-        If q IsNot Nothing Then
+        Dim q = Await CallsignLookup.CariCallsignAsync(callsignBersih)
+        If q.Ditemukan Then
             txtNama.Text = q.nama
             txtProvinsi.Text = q.provinsi
 
             ' Simpan hasil ke callbook lokal agar tersedia offline di masa depan.
-            Database.SimpanCallbookDariHasilHamQTH(q.callsign, q.nama, q.provinsi)
+            Database.SimpanCallbook(q.callsign, q.nama, q.provinsi, "")
             SetStatus("Ditemukan: " & q.nama & ". Data disimpan ke Callbook lokal.")
             Exit Function
         End If
@@ -1149,6 +1149,18 @@ Public Class Form1
             lblKoneksi.Text = "● Offline" : lblKoneksi.ForeColor = Color.FromArgb(231, 76, 60)
         End If
     End Sub
+
+    ' Ping ke host dari App.config (HostKoneksi); gagal apa pun dianggap tidak ada koneksi.
+    Private Async Function KoneksiTersedia(timeoutMs As Integer) As Task(Of Boolean)
+        Try
+            Using ping As New System.Net.NetworkInformation.Ping()
+                Dim balasan = Await ping.SendPingAsync(Configuration.ConfigurationManager.AppSettings("HostKoneksi"), timeoutMs)
+                Return balasan.Status = System.Net.NetworkInformation.IPStatus.Success
+            End Using
+        Catch
+            Return False
+        End Try
+    End Function
 
     ' Enter di kolom input = langsung log QSO (seperti banyak logger contest).
     Private Sub InputEnter_KeyDown(sender As Object, e As KeyEventArgs)

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Public Class Form2
+Partial Public Class Form2
 
     Private ReadOnly warnaAksen As Color = Color.FromArgb(41, 128, 185)
     Private ReadOnly warnaTombol As Color = Color.FromArgb(174, 214, 241)
@@ -224,10 +224,6 @@ Public Class Form2
                 End Try
             End If
         End Using
-    End Sub
-
-    Private Async Sub btnUpdateServer_Click(sender As Object, e As EventArgs)
-
     End Sub
 
     Private Sub btnHapusSemua_Click(sender As Object, e As EventArgs)

@@ -2,7 +2,7 @@
 ''' This dialog sends either the selected QSO or the activity's QSOs to QSLku one at a time. It
 ''' lists each result and builds a message for the other stations.
 ''' </summary>
-Public Class FrmKirimQslku
+Partial Public Class FrmKirimQslku
 
     Private ReadOnly daftarSemua As List(Of QsoKirim)   ' semua QSO kegiatan aktif
     Private ReadOnly terpilih As QsoKirim               ' QSO yang sedang dipilih (bisa Nothing)
