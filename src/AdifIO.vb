@@ -142,10 +142,17 @@ Module AdifIO
                 Dim nama As String = match.Groups(1).Value.ToUpper()
                 Dim panjang As Integer = Integer.Parse(match.Groups(2).Value)
                 Dim startVal As Integer = match.Index + match.Length
+                Dim lanjut As Integer = Math.Min(startVal + panjang, rec.Length)
                 If startVal + panjang <= rec.Length Then
-                    dict(nama) = rec.Substring(startVal, panjang)
+                    ' Panjang dari ekspor Form1 (FieldAdif) dihitung dalam byte UTF-8, bukan karakter.
+                    Dim nilai As String = rec.Substring(startVal, panjang)
+                    Do While Encoding.UTF8.GetByteCount(nilai) > panjang
+                        nilai = nilai.Remove(nilai.Length - 1)
+                    Loop
+                    dict(nama) = nilai
+                    lanjut = startVal + nilai.Length
                 End If
-                match = regexField.Match(rec, Math.Min(startVal + panjang, rec.Length))
+                match = regexField.Match(rec, lanjut)
             End While
 
             If dict.Count > 0 Then hasil.Add(dict)
