@@ -17,7 +17,7 @@ Partial Module CallbookCsvIO
             ' Tambahkan spoofing agar terhindar dari blokir hosting Hostinger (403 Forbidden)
             client.DefaultRequestHeaders.UserAgent.ParseAdd("Mozilla/5.0 (SimpleQSOLogger Desktop App)")
 
-            Dim response As HttpResponseMessage = Await client.GetAsync(URL_UPDATE_CALLBOOK & "?v=" & DateTime.Now.Ticks)
+            Dim response As HttpResponseMessage = Await client.GetAsync(If(Configuration.ConfigurationManager.AppSettings("URL_UPDATE_CALLBOOK"), URL_UPDATE_CALLBOOK) & "?v=" & DateTime.Now.Ticks)
             response.EnsureSuccessStatusCode()
 
             Dim teksCsv As String = Await response.Content.ReadAsStringAsync()

@@ -50,7 +50,7 @@ Partial Module CallsignLookup
         result.Callsign = callsign
 
         Try
-            Dim urlString As String = String.Format(URL_API, callsign.Trim().ToUpper())
+            Dim urlString As String = String.Format(If(Configuration.ConfigurationManager.AppSettings("URL_API"), URL_API), callsign.Trim().ToUpper())
 
             ' Buat request dan tambahkan User-Agent (Mencegah 403 Forbidden dari sisi server)
             Dim request As New HttpRequestMessage(HttpMethod.Get, urlString)

@@ -290,7 +290,7 @@ Partial Public Class FrmKirimQslku
             ' thread, so the list item and label updates below happen there. QSOs are sent one
             ' after another, never in parallel.
             Await System.Threading.Tasks.Task.Run(Sub() QslkuApi.KirimSatu(q))
-            QslkuApi.TandaiTerkirim(q, kegiatanId)
+            If q.Status = "OK" Then QslkuApi.TandaiTerkirim(q, kegiatanId)
             ' Index 0 is the callsign text, so index 3 is Status and index 4 is the message,
             ' matching the column order set in Susun.
             item.SubItems(3).Text = q.Status

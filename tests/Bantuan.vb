@@ -10,6 +10,8 @@ Imports System.Threading
 Module Bantuan
     Private sudahSiap As Boolean = False
     Public ReadOnly FolderUji As String = Path.Combine(Path.GetTempPath(), "syrenix-uji")
+    Public Const ALAMAT_STANDIN As String = "http://127.0.0.1:18765/"
+    Public Server As StandIn.ServerStandIn
     Private Const SEMUA As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
 
     ' Sekali per proses: database baru dan folder pengaturan (radio.cfg, qslku.cfg) sementara.
@@ -22,6 +24,8 @@ Module Bantuan
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", FolderUji)
         File.Delete(Database.DbPath)
         Database.InitializeDatabase()
+        Server = New StandIn.ServerStandIn(ALAMAT_STANDIN)
+        Server.Mulai()
     End Sub
 
     Function Ambil(Of T)(obj As Object, nama As String) As T
@@ -41,13 +45,17 @@ Module Bantuan
     End Sub
 
     ' Pompa pesan Windows sampai kondisi terpenuhi (handler Async lanjut lewat antrean pesan).
-    Sub Tunggu(kondisi As Func(Of Boolean), Optional ms As Integer = 8000)
+    Function Pompa(kondisi As Func(Of Boolean), Optional ms As Integer = 8000) As Boolean
         Dim batas = DateTime.Now.AddMilliseconds(ms)
         Do Until kondisi() OrElse DateTime.Now > batas
             Application.DoEvents()
             Thread.Sleep(10)
         Loop
-        Assert.True(kondisi(), "waktu habis menunggu")
+        Return kondisi()
+    End Function
+
+    Sub Tunggu(kondisi As Func(Of Boolean), Optional ms As Integer = 8000)
+        Assert.True(Pompa(kondisi, ms), "waktu habis menunggu")
     End Sub
 
     ' Isi pesan sebuah MessageBox (kosong untuk form lain).
