@@ -86,6 +86,7 @@ Public Class KegiatanTests
         Dim kedua = CInt(Database.InsertKegiatan("Kedua", "", "", ""))
         Assert.Equal(0, Database.AmbilSemuaQSO(kedua).Rows.Count)
         Assert.Equal(1, Database.AmbilSemuaQSO(0).Rows.Count)
+        ' Bersihkan: QSO yatim terakhir tidak boleh diambil kegiatan uji berikutnya.
         Database.DeleteKegiatan(pertama) : Database.DeleteKegiatan(kedua)
         Database.PindahkanQsoTanpaKegiatan(-99)
     End Sub

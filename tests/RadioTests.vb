@@ -19,7 +19,7 @@ Public Class RadioTests
             Assert.False(Ambil(Of TextBox)(f, "txtAlamatRadio").Enabled)
             radio.SelectedItem = PresetRadio.Cari("Icom IC-7300")
             Assert.Equal({"115200", "1", "94"}, {Ambil(Of ComboBox)(f, "cboBaud").Text, Ambil(Of ComboBox)(f, "cboStop").Text, Ambil(Of TextBox)(f, "txtAlamatRadio").Text})
-            Assert.Equal(IO.Ports.SerialPort.GetPortNames().Length, port.Items.Count)
+            Assert.Equal(IO.Ports.SerialPort.GetPortNames().Distinct().Count(), port.Items.Count)
 
             port.Items.Clear()
             Dim pesan = DenganDialog(Sub() Klik(f, "btnSimpan"), Tekan("OK"))
