@@ -96,7 +96,7 @@ Module AdifIO
 
             Database.TambahQSO(
                 callsign.ToUpper(),
-                AmbilNilai(rec, "BAND"),
+                AmbilNilai(rec, "BAND").ToUpper(),
                 AmbilNilai(rec, "FREQ"),
                 AmbilNilai(rec, "MODE"),
                 tanggalFmt,

@@ -9,7 +9,7 @@ Imports System.Threading
 ''' </summary>
 Module Bantuan
     Private sudahSiap As Boolean = False
-    Public ReadOnly FolderUji As String = Path.Combine(Path.GetTempPath(), "syrenix-uji")
+    Public ReadOnly FolderUji As String = Path.Combine(Path.GetTempPath(), "logbook-uji")
     Public Const ALAMAT_STANDIN As String = "http://127.0.0.1:18765/"
     Public Server As StandIn.ServerStandIn
     Private Const SEMUA As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public

@@ -46,9 +46,10 @@ Public Class EksporTests
         Using f = BukaLog("Uji Impor")
             Dim pesan = DenganDialog(Sub() Klik(f, "btnImportAdif"), PilihFile(jalur), Tekan("OK"))
             Assert.Equal("Import Berhasil: 2 QSO berhasil diimpor dari file ADIF ke kegiatan ""Uji Impor"".", pesan(1))
-            ' ADIF menulis band huruf kecil; selebihnya sama dengan asalnya.
-            Assert.Equal(asal.Select(Function(b) b.Replace("M|", "m|")), Baris(f).AsEnumerable().Reverse())
+            Assert.Equal(asal, Baris(f).AsEnumerable().Reverse())
             Assert.Equal("QSO: 2", Ambil(Of ToolStripStatusLabel)(f, "lblTotalQsoNilai").Text)
+            Ambil(Of ComboBox)(f, "cboFilterBand").SelectedItem = "40M"
+            Assert.Equal({"YB8BBB"}, Grid(f).Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Callsign").Value)))
         End Using
     End Sub
 
