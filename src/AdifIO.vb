@@ -19,7 +19,7 @@ Module AdifIO
         ' --- Header ADIF ---
         sb.AppendLine("Diekspor dari Simple QSO Logger")
         sb.AppendLine("<ADIF_VER:5>3.1.4")
-        sb.AppendLine("<PROGRAMID:16>SimpleQSOLogger")
+        sb.AppendLine("<PROGRAMID:15>SimpleQSOLogger")
         sb.AppendLine("<EOH>")
         sb.AppendLine()
 

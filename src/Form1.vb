@@ -305,7 +305,7 @@ Partial Public Class Form1
         CekRiwayatCallsign(callsign)
 
         ' Lanjut ke pencarian callbook.
-        LakukanPencarianCallsign(callsign)
+        Await LakukanPencarianCallsign(callsign)
     End Sub
 
     '**************************************'
@@ -1037,10 +1037,13 @@ Partial Public Class Form1
 
         idSedangDiedit = id
         ' Band and mode are set inside this flag so their change handlers do not replace the
-        ' stored frequency with a table value or send it to the radio.
+        ' stored frequency with a table value or send it to the radio. The lookup that the
+        ' callsign's TextChanged schedules is stopped so it cannot replace the stored name and
+        ' province.
         sedangIsiOtomatis = True
         Try
             txtCallsign.Text = Convert.ToString(r("Callsign"))
+            tmrCariCallsign.Stop()
             cboBand.Text = Convert.ToString(r("Band"))
             cboMode.Text = Convert.ToString(r("Mode"))
             txtFreq.Text = Convert.ToString(r("Freq"))

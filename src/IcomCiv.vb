@@ -340,11 +340,12 @@ Public Class IcomCiv
 
         '-- klasifikasi alamat ----
         If asal = alamatPc Then TerakhirEcho = Date.Now : Exit Sub ' echo kita sendiri
-        ' Frames from another source are not used; 00, E0 and FC are ignored, and any other source
-        ' is recorded in AlamatLainTerlihat.
+        ' Frames from another source are not used; 00 and E0 are ignored, FC (the jam frame sent
+        ' on a collision) is counted, and any other source is recorded in AlamatLainTerlihat.
         If asal <> alamatRadio Then
             Select Case asal
-                Case &H0, &HE0, &HFC
+                Case &H0, &HE0
+                Case &HFC : JumlahTabrakan += 1
                 Case Else : AlamatLainTerlihat = asal
             End Select
             Exit Sub

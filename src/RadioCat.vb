@@ -280,8 +280,8 @@ Public Class RadioCat
         Dim n As Integer
         Dim data As Byte() = Nothing
         n = 0
-        ' The event thread and BacaManual can both read; this lock keeps one reader at a time.
-        ' Parsing happens after the lock is released.
+        ' The event thread and BacaManual can both read; this lock keeps one reader at a time and
+        ' holds until the chunk is counted and parsed, so chunks reach the buffer in read order.
         SyncLock kunciBaca
             Try
                 If Not p.IsOpen Then Exit Sub
@@ -293,11 +293,11 @@ Public Class RadioCat
             Catch
                 Exit Sub
             End Try
+            If n <= 0 Then Exit Sub
+            TerakhirByte = DateTime.Now
+            JumlahByte += n
+            ProsesByte(data, n)
         End SyncLock
-        If n <= 0 Then Exit Sub
-        TerakhirByte = DateTime.Now
-        JumlahByte += n
-        ProsesByte(data, n)
     End Sub
 
     Public Sub ProsesByte(data As Byte(), jumlah As Integer)

@@ -53,9 +53,13 @@ Public Class LogTests
     <Fact>
     Public Sub EditQso_KlikGandaLaluUpdate()
         Using f = BukaLog("Uji Edit")
+            Isi(f, "txtNama", "Ani")
             LogQso(f, "YB4AAA")
+            ' Nama di callbook berbeda: memuat QSO tidak boleh memicu pencarian yang menimpanya.
+            Database.SimpanCallbook("YB4AAA", "Budi", "Bali", "")
             Panggil(Grid(f), "OnCellDoubleClick", New DataGridViewCellEventArgs(0, 0))
             Assert.Equal("YB4AAA", Ambil(Of TextBox)(f, "txtCallsign").Text)
+            Assert.False(Pompa(Function() Ambil(Of TextBox)(f, "txtNama").Text <> "Ani", 800))
             Assert.Equal("💾 Update QSO", Ambil(Of Button)(f, "btnLogQSO").Text)
             Isi(f, "txtNama", "Siti")
             Ambil(Of ComboBox)(f, "cboMode").SelectedItem = "CW"
