@@ -7,7 +7,7 @@ Partial Module CallbookCsvIO
 
     ''' <summary>Unduh CSV callbook dari server lalu impor.</summary>
     ''' <returns>Jumlah entri callsign yang berhasil diimpor.</returns>
-    Public Async Function UnduhImporCallbookER5WN() As Task(Of Integer)
+    Public Async Function UnduhImporCallbook() As Task(Of Integer)
         Try
             ' Adds TLS 1.2 and 1.1 to the enabled protocols, keeping existing ones; if setting
             ' this fails, the download still proceeds.

@@ -32,7 +32,7 @@ Partial Public Class Form1
     Private suffixAktif As Boolean = False
     ' Saat OFF: suffix tidak diubah, pengetikan normal tanpa modifikasi.
     Private suffixSudahLompat As Boolean = False   ' sudah lompat di awal untuk entry ini?
-    Private tipSuffix As New ToolTip()
+    Private tipForm As New ToolTip()
 
     '-- Integrasi Radio (CAT) --'
     Private ReadOnly radio As New RadioCat()
@@ -286,10 +286,10 @@ Partial Public Class Form1
             ' Ambil hanya bagian tanggal (tanpa jam) -- kolom TanggalUTC
             ' di database sekarang berisi "yyyy-MM-dd" secara konsisten.
             Dim tgl As String = Convert.ToString(r("TanggalUTC"))
-            Dim dt_ As DateTime
+            Dim tanggal As DateTime
             ' The stored "yyyy-MM-dd" value is shortened to "dd/MM" for the label. If it does not
             ' parse, the raw text is shown.
-            If DateTime.TryParse(tgl, dt_) Then tgl = dt_.ToString("dd/MM")
+            If DateTime.TryParse(tgl, tanggal) Then tgl = tanggal.ToString("dd/MM")
             lblRiwayat.Text = "🔁 DUPE " & Convert.ToString(r("Band")) & " " & _
                               Convert.ToString(r("Mode")) & " (" & tgl & ")" & _
                               " • " & jumlah & "x QSO"
@@ -378,7 +378,7 @@ Partial Public Class Form1
 
                 ' Perbarui tampilan nama kegiatan + info callsign di header.
                 lblKegiatanNama.Text = kegiatanNama
-                tipSuffix.SetToolTip(lblKegiatanNama, kegiatanNama)
+                tipForm.SetToolTip(lblKegiatanNama, kegiatanNama)
                 lblKegiatanInfo.Text = "Stasiun: " & kegiatanCallsignStasiun & _
                                         "    ·    Operator: " & kegiatanCallsignOperator & _
                                         "    ·    Grid: " & kegiatanGrid
@@ -640,7 +640,7 @@ Partial Public Class Form1
         btnKeluar.Cursor = Cursors.Hand : btnKeluar.TabStop = False
         pnl.Controls.Add(btnKeluar)
         AddHandler btnKeluar.Click, AddressOf btnKeluar_Click
-        tipSuffix.SetToolTip(btnKeluar, "Keluar dari SYRENIX Logger")
+        tipForm.SetToolTip(btnKeluar, "Keluar dari SYRENIX Logger")
 
         btnGantiKegiatan.Text = "📖 Ganti Kegiatan"
         btnGantiKegiatan.AutoSize = True
@@ -694,7 +694,7 @@ Partial Public Class Form1
         pnl.Controls.Add(lblSuffix)
         lblSuffix.BringToFront()
         AddHandler lblSuffix.Click, AddressOf lblSuffix_Click
-        tipSuffix.SetToolTip(lblSuffix, "Mode Suffix ON: ketik suffix dulu (mis. SYRENIX), kursor otomatis" & vbCrLf & _
+        tipForm.SetToolTip(lblSuffix, "Mode Suffix ON: ketik suffix dulu (mis. SYRENIX), kursor otomatis" & vbCrLf & _
                                  "pindah ke depan untuk mengetik prefix (mis. YD1)." & vbCrLf & _
                                  "Untuk suffix 1-2 huruf, tekan Spasi untuk pindah ke depan.")
         btnCariCallsign.Text = "Cari"
@@ -1097,12 +1097,12 @@ Partial Public Class Form1
         SetStatus("Mencari " & callsignBersih.ToUpper() & " di HamQTH...")
         Dim q = Await CallsignLookup.CariCallsignAsync(callsignBersih)
         If q.Ditemukan Then
-            txtNama.Text = q.nama
-            txtProvinsi.Text = q.provinsi
+            txtNama.Text = q.Nama
+            txtProvinsi.Text = q.Provinsi
 
             ' Simpan hasil ke callbook lokal agar tersedia offline di masa depan.
-            Database.SimpanCallbook(q.callsign, q.nama, q.provinsi, "")
-            SetStatus("Ditemukan: " & q.nama & ". Data disimpan ke Callbook lokal.")
+            Database.SimpanCallbook(q.Callsign, q.Nama, q.Provinsi, "")
+            SetStatus("Ditemukan: " & q.Nama & ". Data disimpan ke Callbook lokal.")
             Exit Function
         End If
 
@@ -1752,7 +1752,7 @@ Partial Public Class Form1
         GayaTombol(btnRadioSetting)
         pnl.Controls.Add(btnRadioSetting)
         AddHandler btnRadioSetting.Click, Sub() BukaPengaturanRadio()
-        tipSuffix.SetToolTip(btnRadioSetting, "Pengaturan radio: jenis radio, COM port, baud rate")
+        tipForm.SetToolTip(btnRadioSetting, "Pengaturan radio: jenis radio, COM port, baud rate")
 
         ' Tombol hubungkan radio.
         btnRadio.Text = "🔌 Hubungkan Radio"
@@ -1913,7 +1913,7 @@ Partial Public Class Form1
             End If
             diagnosa &= byteInfo
             lblRadioStatus.Text = pengaturanRadio.PortName & ": " & status
-            tipSuffix.SetToolTip(lblRadioStatus, diagnosa)
+            tipForm.SetToolTip(lblRadioStatus, diagnosa)
             ' This runs on every poll tick, so the status bar is written only when the diagnosis
             ' text changes. Otherwise other status messages would be overwritten on every tick.
             If diagnosa <> diagnosaTerakhir Then
@@ -1922,12 +1922,12 @@ Partial Public Class Form1
             End If
             ' Return here so the tooltip keeps the long diagnosis instead of the short status text
             ' set at the end.
-            Return    ' Jangan ubah tipSuffix ke teks singkat di bawah.
+            Return    ' Jangan ubah tipForm ke teks singkat di bawah.
         End If
         ' Clearing this lets the same diagnosis show again in the status bar if the radio later
         ' goes silent once more.
         diagnosaTerakhir = ""
-        tipSuffix.SetToolTip(lblRadioStatus, lblRadioStatus.Text)
+        tipForm.SetToolTip(lblRadioStatus, lblRadioStatus.Text)
     End Sub
 
     ' Setiap interval: baca port, minta frekuensi,
