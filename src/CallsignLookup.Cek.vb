@@ -22,9 +22,7 @@ Partial Module CallsignLookup
             Dim url As String = String.Format(URL_API, Uri.EscapeDataString(callsign)) &
                                 "&_=" & DateTime.UtcNow.Ticks.ToString()
 
-            Dim response As String = Await httpClient.GetStringAsync(url)
-
-            Dim json As String = response
+            Dim json As String = Await httpClient.GetStringAsync(url)
 
             Dim serializer As New JavaScriptSerializer()
             ' Nested JSON objects come back as Dictionary(Of String, Object), which the TryCast

@@ -31,9 +31,8 @@ Partial Module CallsignLookup
     Private Function BuatHttpClient() As HttpClient
         ' Aktifkan TLS 1.2 dan 1.1 agar koneksi HTTPS ke API diizinkan (penting untuk Windows 7)
         Try
-            Dim tls12 As System.Net.SecurityProtocolType = System.Net.SecurityProtocolType.Tls12
-            Dim tls11 As System.Net.SecurityProtocolType = System.Net.SecurityProtocolType.Tls11
-            System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or tls12 Or tls11
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or
+                System.Net.SecurityProtocolType.Tls12 Or System.Net.SecurityProtocolType.Tls11
         Catch
         End Try
 

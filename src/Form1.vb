@@ -806,7 +806,7 @@ Partial Public Class Form1
 
         ' Label & dropdown band.
         Dim lblBand As New Label()
-        lblBand.Text = "Band:" : lblBand.Left = txtCari.Left + 150 + 20 : lblBand.Top = 12
+        lblBand.Text = "Band:" : lblBand.Left = txtCari.Left + txtCari.Width + 20 : lblBand.Top = 12
         lblBand.AutoSize = True : lblBand.ForeColor = warnaTeksGelap : pnl.Controls.Add(lblBand)
 
         cboFilterBand.DropDownStyle = ComboBoxStyle.DropDownList
@@ -820,7 +820,7 @@ Partial Public Class Form1
 
         ' Label & dropdown mode.
         Dim lblMode As New Label()
-        lblMode.Text = "Mode:" : lblMode.Left = cboFilterBand.Left + 100 + 20 : lblMode.Top = 12
+        lblMode.Text = "Mode:" : lblMode.Left = cboFilterBand.Left + cboFilterBand.Width + 20 : lblMode.Top = 12
         lblMode.AutoSize = True : lblMode.ForeColor = warnaTeksGelap : pnl.Controls.Add(lblMode)
 
         cboFilterMode.DropDownStyle = ComboBoxStyle.DropDownList
@@ -1757,7 +1757,7 @@ Partial Public Class Form1
         ' Tombol hubungkan radio.
         btnRadio.Text = "🔌 Hubungkan Radio"
         btnRadio.Width = 160 : btnRadio.Height = 30
-        btnRadio.Left = btnRadioSetting.Left - 6 - 160 : btnRadio.Top = 8
+        btnRadio.Left = btnRadioSetting.Left - 6 - btnRadio.Width : btnRadio.Top = 8
         btnRadio.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         btnRadio.TabStop = False
         GayaTombol(btnRadio)

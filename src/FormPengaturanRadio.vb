@@ -147,7 +147,7 @@ Public Class FormPengaturanRadio
 
         btnBatal.Text = "Batal" : btnBatal.Width = 90 : btnBatal.Height = 30
         ' Places Batal 8 px left of Simpan: 355 - 8 - 90 = 257.
-        btnBatal.Left = btnSimpan.Left - 8 - 90 : btnBatal.Top = 398
+        btnBatal.Left = btnSimpan.Left - 8 - btnBatal.Width : btnBatal.Top = 398
         ' Clicking it closes the dialog with Cancel without running any save code.
         btnBatal.DialogResult = DialogResult.Cancel
         GayaTombol(btnBatal)

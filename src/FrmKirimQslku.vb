@@ -78,8 +78,7 @@ Partial Public Class FrmKirimQslku
     Private Sub Susun()
         ' ---------- area kiri: cara menggunakan + tautan ----------
         Judul("Cara menggunakan", 15, 10)
-        Dim lbl As Label
-        lbl = New System.Windows.Forms.Label()
+        Dim lbl As New Label()
         lbl.Left = 15
         lbl.Top = 34
         lbl.Width = 790
@@ -105,13 +104,13 @@ Partial Public Class FrmKirimQslku
         Dim txtLinkDl As New TextBox()
         txtLinkDl.Left = 145 : txtLinkDl.Top = 204 : txtLinkDl.Width = 390
         txtLinkDl.ReadOnly = True : txtLinkDl.BackColor = Color.White
-        txtLinkDl.Text = "https://kartu-online.example/qsl_download.php"
+        txtLinkDl.Text = QslkuApi.HALAMAN_DOWNLOAD
         Me.Controls.Add(txtLinkDl)
         Dim btnSalinLinkDl As New Button()
         btnSalinLinkDl.Text = "📋 Salin Link Download" : btnSalinLinkDl.Left = 543 : btnSalinLinkDl.Top = 202
         btnSalinLinkDl.Width = 180 : btnSalinLinkDl.Height = 26 : GayaTombol(btnSalinLinkDl, False)
         AddHandler btnSalinLinkDl.Click, Sub()
-                                             Salin("https://kartu-online.example/qsl_download.php", "Link download disalin: https://kartu-online.example/qsl_download.php")
+                                             Salin(QslkuApi.HALAMAN_DOWNLOAD, "Link download disalin: " & QslkuApi.HALAMAN_DOWNLOAD)
                                          End Sub
         Me.Controls.Add(btnSalinLinkDl)
 
@@ -250,9 +249,9 @@ Partial Public Class FrmKirimQslku
         End If
         txtPesan.Text = salam &
             "QSL Card dari " & stasiun & " sudah saya kirim lewat QSLku. " &
-            "1) Login di https://kartu-online.example/logbook.php lalu klik Konfirmasi pada QSO kita " &
+            "1) Login di " & QslkuApi.HALAMAN_LOGBOOK & " lalu klik Konfirmasi pada QSO kita " &
             "(kartu otomatis terkirim ke email). " &
-            "2) Download kartu QSL-nya di https://kartu-online.example/qsl_download.php . " &
+            "2) Download kartu QSL-nya di " & QslkuApi.HALAMAN_DOWNLOAD & " . " &
             "73 de " & stasiun
     End Sub
 
@@ -280,7 +279,7 @@ Partial Public Class FrmKirimQslku
         Dim berhasil As New List(Of QsoKirim)
         For Each q In daftar
             lblStatus.ForeColor = Color.FromArgb(52, 73, 94)
-            lblStatus.Text = "Mengirim " & q.KeCall & " ... (" & (berhasil.Count + If(q.Status = "OK", 0, 0)) & " berhasil sejauh ini)"
+            lblStatus.Text = "Mengirim " & q.KeCall & " ... (" & berhasil.Count & " berhasil sejauh ini)"
             Dim item = lvHasil.Items.Add(q.KeCall)
             item.SubItems.Add(q.Tanggal & " " & q.Jam)
             item.SubItems.Add(q.Band & " " & q.Mode)

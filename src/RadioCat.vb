@@ -279,7 +279,6 @@ Public Class RadioCat
         If p Is Nothing Then Exit Sub
         Dim n As Integer
         Dim data As Byte() = Nothing
-        n = 0
         ' The event thread and BacaManual can both read; this lock keeps one reader at a time and
         ' holds until the chunk is counted and parsed, so chunks reach the buffer in read order.
         SyncLock kunciBaca
